@@ -39,12 +39,12 @@ Module Module1
         If My.Computer.FileSystem.FileExists(personal + "/easymail.php") = False Then
             Dim php As String = "<?php" & vbNewLine + "function email($to,$sub,$txt,$html){" + vbNewLine +
                 "$json = array();" + vbNewLine +
-                "$json[" + q + "who" + q + "] = $to" + vbNewLine +
-                "$json[" + q + "sub" + q + "] = sub" + vbNewLine +
-                "$json[" + q + "txt" + q + "] = $txt" + vbNewLine +
-                "$json[" + q + "html" + q + "] = $html" + vbNewLine +
-                "file_put_contents(" + q + "C:\easymail.txt" + q + ",json_encode($json));" + vbNewLine +
-                "return exec('" + q + "C:\Users\Jaldevex\Desktop\VisualBasicProjects\ConsoleApplication2\ConsoleApplication2\bin\Debug\ConsoleApplication2.exe" + q + " -fb -path:C:\easymail.txt" + q + "');" + vbNewLine +
+                "$json[" + q + "who" + q + "] = $to;" + vbNewLine +
+                "$json[" + q + "sub" + q + "] = $sub;" + vbNewLine +
+                "$json[" + q + "txt" + q + "] = $txt;" + vbNewLine +
+                "$json[" + q + "html" + q + "] = $html;" + vbNewLine +
+                "file_put_contents('" + personal + "/easymail.txt',json_encode($json));" + vbNewLine +
+                "return exec('mono " + q + personal + "/ConsoleApplication2.exe" + q + " -fb -path:" + q + personal + "/easymail.txt" + q + "');" + vbNewLine +
                 "}" + vbNewLine + "?>"
             My.Computer.FileSystem.WriteAllText(personal + "/easymail.php", php, False)
         End If
@@ -53,11 +53,11 @@ Module Module1
             ' A bad port or ssl value throws inside this per-line Try, so that value keeps its
             ' default (1 or False) and the remaining lines are still read.
             Try
-                If StartWith(Line, "user=") Then username = Line.Replace("user=", "")
-                If StartWith(Line, "pass=") Then password = Line.Replace("pass=", "")
+                If StartWith(Line, "user=") Then username = Line.Replace("user=", "").Trim()
+                If StartWith(Line, "pass=") Then password = Line.Replace("pass=", "").Trim()
                 If StartWith(Line, "port=") Then port = Integer.Parse(Line.Replace("port=", ""))
                 If StartWith(Line, "ssl=") Then ssl = Boolean.Parse(Line.Replace("ssl=", ""))
-                If StartWith(Line, "host=") Then host = Line.Replace("host=", "")
+                If StartWith(Line, "host=") Then host = Line.Replace("host=", "").Trim()
             Catch ex As Exception
 
             End Try
