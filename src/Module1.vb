@@ -90,7 +90,7 @@ Module Module1
                 ' outer Catch.
                 Dim json = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(My.Computer.FileSystem.ReadAllText(path))
 
-                m.From = New System.Net.Mail.MailAddress("valmenix@gmail.com")
+                m.From = New System.Net.Mail.MailAddress(u)
                 m.To.Add(json("who"))
                 m.Subject = json("sub")
                 m.Body = json("txt")
@@ -108,7 +108,7 @@ Module Module1
                 smtp.Send(m)
                 Console.WriteLine("sended")
             Else
-                m.From = New System.Net.Mail.MailAddress("valmenix@gmail.com")
+                m.From = New System.Net.Mail.MailAddress(u)
                 ' Index 0 is the executable path, so recipient, subject and body are arguments 1
                 ' to 3.
                 m.To.Add(Environment.GetCommandLineArgs(1))

@@ -68,6 +68,7 @@ Public Class MailTests
 
         Assert.Equal("sended", Mail("bob@example.com", "Hello", "Body text"))
         Dim message As String = Assert.Single(server.TakeMessages())
+        Assert.Contains("From: me@example.com", message)
         Assert.Contains("To: bob@example.com", message)
         Assert.Contains("Subject: Hello", message)
         Assert.EndsWith("Body text", message.TrimEnd())
@@ -79,6 +80,7 @@ Public Class MailTests
 
         Assert.Equal("sended", Mail("-fb", "-path:" & WriteJson("{""who"":""c@example.com"",""sub"":""Html"",""txt"":""<b>hi</b>"",""html"":""true""}")))
         Dim message As String = Assert.Single(server.TakeMessages())
+        Assert.Contains("From: me@example.com", message)
         Assert.Contains("To: c@example.com", message)
         Assert.Contains("Subject: Html", message)
         Assert.Contains("Content-Type: text/html", message)
