@@ -65,13 +65,10 @@ Module Module1
 
         Try
             Dim fb As Boolean = Environment.GetCommandLineArgs.Contains("-fb")
-            Dim u As String = username
-            Dim p As String = password
 
             Dim smtp As New Net.Mail.SmtpClient
             smtp.EnableSsl = ssl
-            Dim oMsg As New System.Net.Mail.MailMessage
-            smtp.Credentials = New Net.NetworkCredential(u, p)
+            smtp.Credentials = New Net.NetworkCredential(username, password)
             smtp.Port = port
             smtp.Host = host
 
@@ -90,7 +87,7 @@ Module Module1
                 ' outer Catch.
                 Dim json = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(My.Computer.FileSystem.ReadAllText(path))
 
-                m.From = New System.Net.Mail.MailAddress(u)
+                m.From = New System.Net.Mail.MailAddress(username)
                 m.To.Add(json("who"))
                 m.Subject = json("sub")
                 m.Body = json("txt")
@@ -108,7 +105,7 @@ Module Module1
                 smtp.Send(m)
                 Console.WriteLine("sended")
             Else
-                m.From = New System.Net.Mail.MailAddress(u)
+                m.From = New System.Net.Mail.MailAddress(username)
                 ' Index 0 is the executable path, so recipient, subject and body are arguments 1
                 ' to 3.
                 m.To.Add(Environment.GetCommandLineArgs(1))
