@@ -20,12 +20,12 @@ Module Module1
         Dim port As Integer = 1
         Dim ssl As Boolean = False
 
-        Dim personal As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim q As String = """"
+        Dim programFolder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim quote As String = """"
 
         ' Defaults are written only when the file is absent, so edited settings are never
         ' overwritten.
-        If My.Computer.FileSystem.FileExists(personal + "/settings.json") = False Then
+        If My.Computer.FileSystem.FileExists(programFolder + "/settings.json") = False Then
             Dim src As String = "-=User config=-" + vbNewLine
             src += "user=user@whatever.com" + vbNewLine
             src += "pass=xxyour_pass_herexx" + vbNewLine
@@ -33,23 +33,23 @@ Module Module1
             src += "port=587" + vbNewLine
             src += "ssl=true" + vbNewLine
             src += "host=smtp.gmail.com" + vbNewLine
-            My.Computer.FileSystem.WriteAllText(personal + "/settings.json", src, False)
+            My.Computer.FileSystem.WriteAllText(programFolder + "/settings.json", src, False)
         End If
 
-        If My.Computer.FileSystem.FileExists(personal + "/easymail.php") = False Then
+        If My.Computer.FileSystem.FileExists(programFolder + "/easymail.php") = False Then
             Dim php As String = "<?php" & vbNewLine + "function email($to,$sub,$txt,$html){" + vbNewLine +
                 "$json = array();" + vbNewLine +
-                "$json[" + q + "who" + q + "] = $to;" + vbNewLine +
-                "$json[" + q + "sub" + q + "] = $sub;" + vbNewLine +
-                "$json[" + q + "txt" + q + "] = $txt;" + vbNewLine +
-                "$json[" + q + "html" + q + "] = $html;" + vbNewLine +
-                "file_put_contents('" + personal + "/easymail.txt',json_encode($json));" + vbNewLine +
-                "return exec('mono " + q + personal + "/ConsoleApplication2.exe" + q + " -fb -path:" + q + personal + "/easymail.txt" + q + "');" + vbNewLine +
+                "$json[" + quote + "who" + quote + "] = $to;" + vbNewLine +
+                "$json[" + quote + "sub" + quote + "] = $sub;" + vbNewLine +
+                "$json[" + quote + "txt" + quote + "] = $txt;" + vbNewLine +
+                "$json[" + quote + "html" + quote + "] = $html;" + vbNewLine +
+                "file_put_contents('" + programFolder + "/easymail.txt',json_encode($json));" + vbNewLine +
+                "return exec('mono " + quote + programFolder + "/ConsoleApplication2.exe" + quote + " -fb -path:" + quote + programFolder + "/easymail.txt" + quote + "');" + vbNewLine +
                 "}" + vbNewLine + "?>"
-            My.Computer.FileSystem.WriteAllText(personal + "/easymail.php", php, False)
+            My.Computer.FileSystem.WriteAllText(programFolder + "/easymail.php", php, False)
         End If
 
-        For Each Line As String In My.Computer.FileSystem.ReadAllText(personal & "/settings.json").Split(vbNewLine)
+        For Each Line As String In My.Computer.FileSystem.ReadAllText(programFolder & "/settings.json").Split(vbNewLine)
             ' A bad port or ssl value throws inside this per-line Try, so that value keeps its
             ' default (1 or False) and the remaining lines are still read.
             Try
